@@ -1,0 +1,1 @@
+<%@ Page Inherits="_Default" AutoEventWireup="false" %>
