@@ -20,25 +20,25 @@ Namespace Passwordstate
         ''' the last one wins. Returns whether any row was read.
         ''' </summary>
         Friend Shared Function QueryIntoSession(ByVal SQL As String, ByVal ParamArray Values() As Object) As Boolean
-            Dim Con As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
-            Con.Open()
+            Using Con As New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
+                Con.Open()
 
-            Dim Cmd As New OleDbCommand(SQL, Con)
-            For Each Value As Object In Values
-                Cmd.Parameters.AddWithValue("?", Value)
-            Next
+                Using Cmd As New OleDbCommand(SQL, Con)
+                    For Each Value As Object In Values
+                        Cmd.Parameters.AddWithValue("?", Value)
+                    Next
 
-            Dim ReadTheGrid As OleDbDataReader = Cmd.ExecuteReader
-            Dim Found As Boolean = ReadTheGrid.HasRows
-            Do While ReadTheGrid.Read()
-                For i As Integer = 0 To ReadTheGrid.FieldCount - 1
-                    HttpContext.Current.Session(ReadTheGrid.GetName(i)) = ReadTheGrid(ReadTheGrid.GetName(i)).ToString
-                Next
-            Loop
-            ReadTheGrid.Dispose()
-            Cmd.Dispose()
-            Con.Dispose()
-            Return Found
+                    Using ReadTheGrid As OleDbDataReader = Cmd.ExecuteReader
+                        Dim Found As Boolean = ReadTheGrid.HasRows
+                        Do While ReadTheGrid.Read()
+                            For i As Integer = 0 To ReadTheGrid.FieldCount - 1
+                                HttpContext.Current.Session(ReadTheGrid.GetName(i)) = ReadTheGrid(ReadTheGrid.GetName(i)).ToString
+                            Next
+                        Loop
+                        Return Found
+                    End Using
+                End Using
+            End Using
         End Function
 
     End Class

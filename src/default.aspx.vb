@@ -90,39 +90,45 @@ Partial Class logins_saml_default
         Dim UserID As String = ""
 
         Con = New OleDbConnection("Provider=SQLNCLI11;" & ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
-        Con.Open()
+        Using Con
+            Con.Open()
 
-        ' OLE DB binds "?" by position, so the parameter name given below is not used for
-        ' matching.
-        SQL = "SELECT * FROM [UserAccounts] WHERE EmailAddress = ?"
-        Cmd = New OleDbCommand(SQL, Con)
-        Cmd.Parameters.AddWithValue("@EmailAddress", EmailAddress)
+            ' OLE DB binds "?" by position, so the parameter name given below is not used for
+            ' matching.
+            SQL = "SELECT * FROM [UserAccounts] WHERE EmailAddress = ?"
+            Cmd = New OleDbCommand(SQL, Con)
+            Using Cmd
+                Cmd.Parameters.AddWithValue("@EmailAddress", EmailAddress)
 
-        Dim ReadTheGrid As OleDbDataReader
-        ReadTheGrid = Cmd.ExecuteReader
+                Dim ReadTheGrid As OleDbDataReader
+                ReadTheGrid = Cmd.ExecuteReader
 
-        If ReadTheGrid.HasRows Then
-            Do While ReadTheGrid.Read()
-                UserID = ReadTheGrid("UserID").ToString
-                HttpContext.Current.Session("UserID") = UserID
-                HttpContext.Current.Session("FirstName") = ReadTheGrid("FirstName").ToString
-                HttpContext.Current.Session("Surname") = ReadTheGrid("Surname").ToString
-                HttpContext.Current.Session("EmailAddress") = ReadTheGrid("EmailAddress").ToString
-            Loop
-        Else
-            HttpContext.Current.Session("UnknownUserID") = UserID
+                Using ReadTheGrid
+                    If ReadTheGrid.HasRows Then
+                        Do While ReadTheGrid.Read()
+                            UserID = ReadTheGrid("UserID").ToString
+                            HttpContext.Current.Session("UserID") = UserID
+                            HttpContext.Current.Session("FirstName") = ReadTheGrid("FirstName").ToString
+                            HttpContext.Current.Session("Surname") = ReadTheGrid("Surname").ToString
+                            HttpContext.Current.Session("EmailAddress") = ReadTheGrid("EmailAddress").ToString
+                        Loop
+                    Else
+                        HttpContext.Current.Session("UnknownUserID") = UserID
 
-            Dim url As String = "/error/samlusernotfound.aspx"
-            ReadTheGrid.Dispose()
-            Cmd.Dispose()
-            Con.Dispose()
-            ' Propagates out of Page_Load, so neither the redirect nor the Authenticated flag is
-            ' reached.
-            Throw New ApplicationException("RedirectException")
-        End If
-        ReadTheGrid.Dispose()
-        Cmd.Dispose()
-        Con.Dispose()
+                        Dim url As String = "/error/samlusernotfound.aspx"
+                        ReadTheGrid.Dispose()
+                        Cmd.Dispose()
+                        Con.Dispose()
+                        ' Propagates out of Page_Load, so neither the redirect nor the Authenticated flag is
+                        ' reached.
+                        Throw New ApplicationException("RedirectException")
+                    End If
+                    ReadTheGrid.Dispose()
+                    Cmd.Dispose()
+                    Con.Dispose()
+                End Using
+            End Using
+        End Using
 
 
     End Sub

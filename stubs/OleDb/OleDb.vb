@@ -6,6 +6,7 @@ Imports Mono.Data.Sqlite
 Namespace System.Data.OleDb
 
     Public Class OleDbConnection
+        Implements IDisposable
         Friend ReadOnly Connection As SqliteConnection
 
         Public Sub New(ConnectionString As String)
@@ -16,12 +17,13 @@ Namespace System.Data.OleDb
             Connection.Open()
         End Sub
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
             Connection.Dispose()
         End Sub
     End Class
 
     Public Class OleDbCommand
+        Implements IDisposable
         Private ReadOnly Command As SqliteCommand
 
         Public Sub New(SQL As String, Connection As OleDbConnection)
@@ -38,7 +40,7 @@ Namespace System.Data.OleDb
             Return New OleDbDataReader(Command.ExecuteReader())
         End Function
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
             Command.Dispose()
         End Sub
     End Class
@@ -57,6 +59,7 @@ Namespace System.Data.OleDb
     End Class
 
     Public Class OleDbDataReader
+        Implements IDisposable
         Private ReadOnly Reader As SqliteDataReader
 
         Friend Sub New(Reader As SqliteDataReader)
@@ -89,7 +92,7 @@ Namespace System.Data.OleDb
             Return Reader.Read()
         End Function
 
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
             Reader.Dispose()
         End Sub
     End Class
