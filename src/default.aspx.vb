@@ -115,7 +115,6 @@ Partial Class logins_saml_default
                     Else
                         HttpContext.Current.Session("UnknownUserID") = UserID
 
-                        Dim url As String = "/error/samlusernotfound.aspx"
                         ReadTheGrid.Dispose()
                         Cmd.Dispose()
                         Con.Dispose()
