@@ -35,19 +35,16 @@ Namespace ASP
         End Property
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-        Private Function __BuildControl__control3() As Global.System.Web.UI.HtmlControls.HtmlTitle
-            Dim __ctrl As Global.System.Web.UI.HtmlControls.HtmlTitle
-            __ctrl = New Global.System.Web.UI.HtmlControls.HtmlTitle()
-            Return __ctrl
+        Private Function __BuildControlTitle() As Global.System.Web.UI.HtmlControls.HtmlTitle
+            Return New Global.System.Web.UI.HtmlControls.HtmlTitle()
         End Function
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
-        Private Function __BuildControl__control2() As Global.System.Web.UI.HtmlControls.HtmlHead
+        Private Function __BuildControlHead() As Global.System.Web.UI.HtmlControls.HtmlHead
             Dim __ctrl As Global.System.Web.UI.HtmlControls.HtmlHead
             __ctrl = New Global.System.Web.UI.HtmlControls.HtmlHead("head")
-            Dim __title1 As Global.System.Web.UI.HtmlControls.HtmlTitle = Me.__BuildControl__control3
             Dim __parser As Global.System.Web.UI.IParserAccessor = __ctrl
-            __parser.AddParsedSubObject(__title1)
+            __parser.AddParsedSubObject(Me.__BuildControlTitle)
             Return __ctrl
         End Function
 
@@ -69,14 +66,12 @@ Namespace ASP
             ' View state is always encrypted for this page.
             __ctrl.ViewStateEncryptionMode = Global.System.Web.UI.ViewStateEncryptionMode.Always
             Me.InitializeCulture
-            Dim __parser1 As Global.System.Web.UI.IParserAccessor = CType(__ctrl, Global.System.Web.UI.IParserAccessor)
-            __parser1.AddParsedSubObject(New Global.System.Web.UI.LiteralControl(vbCrLf & vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
-            Dim __ctrl1 As Global.System.Web.UI.HtmlControls.HtmlHead = Me.__BuildControl__control2
-            __parser1.AddParsedSubObject(__ctrl1)
-            __parser1.AddParsedSubObject(New Global.System.Web.UI.LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
-            Dim __ctrl2 As Global.System.Web.UI.HtmlControls.HtmlForm = Me.__BuildControlform1
-            __parser1.AddParsedSubObject(__ctrl2)
-            __parser1.AddParsedSubObject(New Global.System.Web.UI.LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf))
+            Dim __parser As Global.System.Web.UI.IParserAccessor = __ctrl
+            __parser.AddParsedSubObject(New Global.System.Web.UI.LiteralControl(vbCrLf & vbCrLf & "<!DOCTYPE html>" & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf))
+            __parser.AddParsedSubObject(Me.__BuildControlHead)
+            __parser.AddParsedSubObject(New Global.System.Web.UI.LiteralControl(vbCrLf & "<body>" & vbCrLf & "    "))
+            __parser.AddParsedSubObject(Me.__BuildControlform1)
+            __parser.AddParsedSubObject(New Global.System.Web.UI.LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf))
         End Sub
 
         <Global.System.Diagnostics.DebuggerNonUserCodeAttribute()>  _
